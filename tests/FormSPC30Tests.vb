@@ -47,6 +47,7 @@ Public Class FormSPC30Tests
       unit.Start()
       Try
          Using form As FormSPC30 = ShowForm()
+            Find(Of ComboBox)(form, "cbbCOM").Text = Port          ' the port the user picks
             body(form)
          End Using
       Finally
@@ -103,7 +104,6 @@ Public Class FormSPC30Tests
    <Fact>
    Public Sub SpecifyFindPortFindsTheUnit()
       WithUnit("TSTYA100", Sub(form)
-                              Find(Of ComboBox)(form, "cbbCOM").Text = Port
                               Press(form, "btnSpecifyFindPort")
                               AssertFoundUnit(form, "0110")
                            End Sub)
@@ -112,7 +112,6 @@ Public Class FormSPC30Tests
    <Fact>
    Public Sub SpecifyFindPortRejectsAUnitThatCannotBeUpdated()
       WithUnit("TSTXA100", Sub(form)
-                              Find(Of ComboBox)(form, "cbbCOM").Text = Port
                               Press(form, "btnSpecifyFindPort")
                               Assert.Equal("偵測了 " & Port & " ,未發現可更新裝置.", Find(Of Label)(form, "Label1").Text)
                            End Sub)
@@ -132,7 +131,6 @@ Public Class FormSPC30Tests
    Public Sub UpdateWritesTheServedFirmwareIntoTheUnit()
       WithServer(served, Sub()
          WithUnit("TSTYA100", Sub(form)
-                                 Find(Of ComboBox)(form, "cbbCOM").Text = Port
                                  Press(form, "btnSpecifyFindPort")
                                  Assert.Equal({"<4A>確認更新", "更新完成"}, Press(form, "btnUPDATE"))
                                  Assert.Equal("=== 完成更新 ! ===", Find(Of Label)(form, "Label1").Text)
@@ -153,7 +151,6 @@ Public Class FormSPC30Tests
    Public Sub UpdateAnsweredNoWritesNothing()
       WithServer(served, Sub()
          WithUnit("TSTYA100", Sub(form)
-                                 Find(Of ComboBox)(form, "cbbCOM").Text = Port
                                  Assert.Equal({"<4A>確認更新"}, Press(form, "btnUPDATE", "No"))
                                  AssertNothingWritten()
                               End Sub)
@@ -164,7 +161,6 @@ Public Class FormSPC30Tests
    Public Sub UpdateWithTheServerDownWritesNothing()
       WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & ServerPort)
       WithUnit("TSTYA100", Sub(form)
-                              Find(Of ComboBox)(form, "cbbCOM").Text = Port
                               Assert.Equal({"<1>連接更新伺服器失敗"}, Press(form, "btnUPDATE"))
                               AssertNothingWritten()
                            End Sub)
@@ -179,7 +175,6 @@ Public Class FormSPC30Tests
       File.WriteAllBytes(Path.Combine(outdated, "VVVYA100.bin"), code)
       WithServer(Path.Combine(memory, "served"), Sub()
          WithUnit("TSTYA100", Sub(form)
-                                 Find(Of ComboBox)(form, "cbbCOM").Text = Port
                                  Assert.Equal({"<3>更新程式已過時"}, Press(form, "btnUPDATE"))
                                  AssertNothingWritten()
                               End Sub)
