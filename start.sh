@@ -8,6 +8,9 @@ trap 'rm -f "$MONO_CONFIG"' EXIT
 sed 's|<configuration>|&\n\t<dllmap dll="MonoPosixHelper"><dllentry dll="libc.so.6" name="set_signal" target="isatty"/></dllmap>|' \
     /etc/mono/config > "$MONO_CONFIG"
 if [ "$1" = test ]; then
+    # A form made before the X display answers fails for the whole test run: wait for it first.
+    timeout 30 bash -c 'until xdotool getdisplaygeometry; do sleep 1; done' > /dev/null 2>&1 ||
+        { echo "No X display answers at DISPLAY=$DISPLAY"; exit 1; }
     dotnet test tests "${@:2}"
     exit
 fi

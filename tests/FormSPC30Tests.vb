@@ -88,10 +88,15 @@ Public Class FormSPC30Tests
 
    <Fact>
    Public Sub ExitEndsTheProgram()
+      Dim center As Drawing.Point   ' of 退出 in the window, as laid out on this display
+      Using form As FormSPC30 = ShowForm()
+         Dim button As Button = Find(Of Button)(form, "btnEND")
+         center = form.PointToClient(button.PointToScreen(New Drawing.Point(button.Width \ 2, button.Height \ 2)))
+      End Using
       Dim program As Process = Process.Start("mono", """" & GetType(FormSPC30).Assembly.Location & """")
       Try
          Using xdotool As Process = Process.Start("xdotool", _
-                  "search --sync --name ^SPC30$ windowfocus --sync key Tab Tab Tab Tab space")
+                  "search --sync --onlyvisible --name ^SPC30$ mousemove --window %1 " & center.X & " " & center.Y & " click 1")
             Assert.True(xdotool.WaitForExit(30000))
          End Using
          Assert.True(program.WaitForExit(30000))
