@@ -86,6 +86,7 @@ Public Class FormSPC30
 
       For Each x In IO.Ports.SerialPort.GetPortNames
          count += 1
+         ReDim Preserve PortsOpen(count)
          PortsOpen(count) = x
       Next
       If (count <> -1) Then
@@ -174,7 +175,9 @@ Public Class FormSPC30
 
          bResult = True
       Catch ex As Exception
-
+         If (ex.GetType() IsNot GetType(Exception)) Then   ' 開啟或寫入COM埠失敗
+            MessageBox.Show(Me, ex.Message, "COP0", MessageBoxButtons.OK, MessageBoxIcon.Error)
+         End If
       End Try
       Return (bResult)
    End Function
@@ -308,6 +311,7 @@ Public Class FormSPC30
       Dim temps As String
 
       fFindDevice = False                            ' True---》Device 已找到
+      _RS232.Close()
       _RS232.PortName = cbbCOM.Text
       If (_RS232.IsOpen() = False) Then
          _RS232.Open()
@@ -347,6 +351,7 @@ Public Class FormSPC30
       Dim temps As String
 
       fFindDevice = False                            ' true --》Device 已找到
+      _RS232.Close()
       For i = 0 To (cbbCOM.Items.Count - 1)           ' Loop through all COM ports to find one
          cbbCOM.Text = cbbCOM.Items(i)
          _RS232.PortName = cbbCOM.Text
@@ -451,6 +456,7 @@ Public Class FormSPC30
          responseStream.Close()
          ReadVersionWeb = True
       Catch ex As Exception
+         If (responseStream IsNot Nothing) Then responseStream.Close()
          myWebClient.Dispose()
          temps = "無法連接伺服器,"
          temps &= vbCrLf & "請稍後重試!"
@@ -576,6 +582,7 @@ Public Class FormSPC30
          btnAutoFindPort.Enabled = True
          btnSpecifyFindPort.Enabled = True
          _RS232.Close()
+         fFindDevice = False
          temps = "  原版本: " & strFlashVersionCPU & vbCrLf & _
                     "已更新成: " & strFlashVersionWeb
          MessageBox.Show(Me, temps, "更新完成", _
@@ -583,6 +590,12 @@ Public Class FormSPC30
          Exit Sub
       Catch ex As Exception
          btnEND.Enabled = True
+         btnUPDATE.Enabled = True
+         btnAutoFindPort.Enabled = True
+         btnSpecifyFindPort.Enabled = True
+         cbbCOM.Enabled = True
+         _RS232.Close()
+         fFindDevice = False
          Exit Sub
       End Try
    End Sub
@@ -735,6 +748,7 @@ Public Class FormSPC30
          Reader.Close()
          responseStream.Close()
       Catch ex As Exception
+         If (responseStream IsNot Nothing) Then responseStream.Close()
          MessageBox.Show(Me, "請檢查接線後重試!", _
              "<7A>下載更新資料失敗", MessageBoxButtons.OK, MessageBoxIcon.Error)
          Exit Function
@@ -932,6 +946,7 @@ Public Class FormSPC30
          Reader.Close()
          responseStream.Close()
       Catch ex As Exception
+         If (responseStream IsNot Nothing) Then responseStream.Close()
          MessageBox.Show(Me, "請檢查接線後重試!", _
              "<9>下載更新資料失敗", MessageBoxButtons.OK, MessageBoxIcon.Error)
          Exit Function

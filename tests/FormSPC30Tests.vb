@@ -110,6 +110,7 @@ Public Class FormSPC30Tests
    Public Sub SpecifyFindPortFindsTheUnit()
       WithUnit("TSTYA100", Sub(form)
                               Press(form, "btnSpecifyFindPort")
+                              Press(form, "btnSpecifyFindPort")          ' again, on the port the first search left open
                               AssertFoundUnit(form, "0110")
                            End Sub)
    End Sub
@@ -127,6 +128,7 @@ Public Class FormSPC30Tests
       WithUnit("TSTYA100", Sub(form)
                               ' A search that finds nothing goes on to /dev/ttyS0, the machine's console: search only when the unit is listed first.
                               Assert.Equal(Port, Find(Of ComboBox)(form, "cbbCOM").Items(0))
+                              Press(form, "btnAutoFindPort")
                               Press(form, "btnAutoFindPort")
                               AssertFoundUnit(form, "0110")
                            End Sub)
@@ -158,6 +160,9 @@ Public Class FormSPC30Tests
          WithUnit("TSTYA100", Sub(form)
                                  Assert.Equal({"<4A>確認更新"}, Press(form, "btnUPDATE", "No"))
                                  AssertNothingWritten()
+                                 For Each control As String In {"btnUPDATE", "btnSpecifyFindPort", "btnAutoFindPort", "cbbCOM"}
+                                    Assert.True(Find(Of Control)(form, control).Enabled, control)
+                                 Next
                               End Sub)
       End Sub)
    End Sub
