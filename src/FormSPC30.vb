@@ -855,7 +855,7 @@ Public Class FormSPC30
 
       DoUpdateFlash_ChipErase = False
       Try
-         tempb(0) = &H9D
+         tempb(0) = C_RS232_F0
          _RS232.Write(tempb, 0, 1)
          counter = 0
          Do
@@ -877,7 +877,7 @@ Public Class FormSPC30
                ProgressBar_ChipErase.Value += 1
             End If
             counter += 1
-         Loop While (tempb(0) <> &HE8)
+         Loop While (tempb(0) <> C_RS232_OK1)
 
          Label1.Text = "=== FlashRom: 燒錄記憶中.... ==="
 
@@ -961,7 +961,7 @@ Public Class FormSPC30
 
       IndexAddress = 0
       Try
-         tempb(0) = &H9E
+         tempb(0) = C_RS232_F1
          _RS232.Write(tempb, 0, 1)
          For i = 0 To MaxPageNumber                      ' Start loop for reading command
             For j = 0 To 7             ' Write_FlashRom
@@ -977,7 +977,7 @@ Public Class FormSPC30
                   Application.DoEvents()
                Loop While (_RS232.BytesToRead <> 1)
                tempbf = _RS232.ReadByte()
-               If (tempbf <> &H94) Then
+               If (tempbf <> C_RS232_F2) Then
                   MessageBox.Show(Me, "請檢查接線後重試!", _
                          "<9B>RS232傳輸錯誤", MessageBoxButtons.OK, MessageBoxIcon.Error)
                   Throw New Exception
@@ -1035,7 +1035,7 @@ Public Class FormSPC30
             Application.DoEvents()
          Loop While (_RS232.BytesToRead <> 1)
          tempbf = _RS232.ReadByte()
-         If (tempbf <> &HE8) Then
+         If (tempbf <> C_RS232_OK1) Then
             MessageBox.Show(Me, "請檢查接線後重試!", _
                    "<9F>RS232傳輸錯誤", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Throw New Exception
