@@ -47,7 +47,7 @@ Public Class FormSPC30
 
       tempi = b1
       temps = ""
-      n1 = Fix(CDbl(tempi) / 16)
+      n1 = tempi \ 16
       temps &= NibbleToString(n1)
       tempi -= n1 * 16
       temps &= NibbleToString(tempi)
@@ -156,7 +156,7 @@ Public Class FormSPC30
             Application.DoEvents()
          Loop While (_RS232.BytesToRead <> 10)
 
-         result = _RS232.Read(ReadBuffer, 0, 10)          ' Get SPC data
+         _RS232.Read(ReadBuffer, 0, 10)          ' Get SPC data
          ' Get Model Name ----------------------------------------------
          temps = ""
          For result = 0 To 7
@@ -184,7 +184,7 @@ Public Class FormSPC30
 
    Public Function ReadParameter() As Boolean
       Dim tempb(0), trash(0) As Byte
-      Dim i, k As Integer
+      Dim i As Integer
       Dim tick1, tick2 As Single                       ' 系統 Timer 計時
       Dim bResult As Boolean
 
@@ -218,7 +218,7 @@ Public Class FormSPC30
             Application.DoEvents()
          Loop While (_RS232.BytesToRead <> 32)
 
-         k = _RS232.Read(ReadBuffer, 0, 32)          ' Get SPC data
+         _RS232.Read(ReadBuffer, 0, 32)          ' Get SPC data
 
          bResult = True
       Catch ex As Exception
@@ -413,7 +413,7 @@ Public Class FormSPC30
       End If
    End Function
    Public Function ReadVersionWeb(ByVal strAddress As String) As Boolean
-      Dim i, result As Integer
+      Dim i As Integer
       Dim responseStream As IO.Stream
       Dim temps, tempm As String    ' For string manupation
       Dim bRS232Bufer(30) As Byte
@@ -433,8 +433,7 @@ Public Class FormSPC30
          Reader = New System.IO.BinaryReader(responseStream)
 
          For i = 0 To 17
-            result = Reader.ReadByte
-            DbCodePre(i) = CByte(result)
+            DbCodePre(i) = Reader.ReadByte
          Next i
          UpdaterVersionWeb = &H100 * DbCodePre(0)
          UpdaterVersionWeb += DbCodePre(1)
@@ -624,12 +623,12 @@ Public Class FormSPC30
             End If
             Application.DoEvents()
          Loop While (_RS232.BytesToRead <> 6)
-         jk = _RS232.Read(tempb2, 0, 6)
+         _RS232.Read(tempb2, 0, 6)
 
          temps = ""
          For jk = 0 To 5
             ioSerialnumber = tempb2(jk)
-            result = Fix(CDbl(ioSerialnumber) / 16)
+            result = ioSerialnumber \ 16
             If (result > 9) Then
                temps &= Chr(result + &H37)
             Else
@@ -742,8 +741,7 @@ Public Class FormSPC30
          IndexAddress = 256 * (PageNumber + 1) - 1
          ReDim aBuffer(IndexAddress)
          For LongResult = 0 To IndexAddress
-            Result = Reader.ReadByte()
-            aBuffer(LongResult) = CByte(Result)
+            aBuffer(LongResult) = Reader.ReadByte()
          Next LongResult
          Reader.Close()
          responseStream.Close()
@@ -900,7 +898,7 @@ Public Class FormSPC30
       Dim tempbf As Byte           ' Check sum read form updater
       Dim trash(0) As Byte
       Dim temps As String
-      Dim Result, MaxPageNumber As Integer
+      Dim MaxPageNumber As Integer
       Dim IndexAddress As Long
       Dim tick1, tick2 As Single                       ' 系統 Timer 計時
       Dim responseStream As IO.Stream
@@ -939,8 +937,7 @@ Public Class FormSPC30
          IndexAddress = PageNumber * 2048 - 1                ' 一個block大小2048bytes
          ReDim aBuffer(IndexAddress)
          For LongResult = 0 To IndexAddress
-            Result = Reader.ReadByte()
-            aBuffer(LongResult) = CByte(Result)
+            aBuffer(LongResult) = Reader.ReadByte()
          Next LongResult
          ' close file
          Reader.Close()
