@@ -80,7 +80,7 @@ Public Class FormSPC30
    End Function
    Public Function FindPort() As Integer
       Dim PortsOpen(15) As String
-      Dim ndx, j As Integer
+      Dim ndx As Integer
       Dim count As Integer = -1
       Dim x As String
 
@@ -183,7 +183,7 @@ Public Class FormSPC30
    End Function
 
    Public Function ReadParameter() As Boolean
-      Dim tempb(0), trash(0) As Byte
+      Dim tempb(0) As Byte
       Dim i As Integer
       Dim tick1, tick2 As Single                       ' 系統 Timer 計時
       Dim bResult As Boolean
@@ -415,8 +415,7 @@ Public Class FormSPC30
    Public Function ReadVersionWeb(ByVal strAddress As String) As Boolean
       Dim i As Integer
       Dim responseStream As IO.Stream
-      Dim temps, tempm As String    ' For string manupation
-      Dim bRS232Bufer(30) As Byte
+      Dim temps As String    ' For string manupation
 
       ReadVersionWeb = False
       Try
@@ -599,10 +598,9 @@ Public Class FormSPC30
       End Try
    End Sub
    Private Function DoUpdateInit() As Boolean
-      Dim i, CheckSum, ioSerialnumber, jk, result As Integer
+      Dim CheckSum, ioSerialnumber, jk, result As Integer
       Dim tempb(0) As Byte
       Dim tempb2(5) As Byte
-      Dim trash(0) As Byte                              ' For temporary data
       Dim temps As String
       Dim tick1, tick2 As Single                       ' 系統 Timer 計時
 
@@ -710,16 +708,15 @@ Public Class FormSPC30
    End Function
    ' Update mega64 only
    Private Function DoUpdateMega64(ByVal strAddress As String) As Boolean
-      Dim i, k, SerialNumber, CheckSum As Integer
+      Dim i, SerialNumber, CheckSum As Integer
       Dim tempb(0) As Byte
-      Dim trash, tempCPU As Byte
+      Dim tempCPU As Byte
       Dim Result, PageNumber As Integer
       Dim IndexAddress As Long
       Dim tick1, tick2 As Single                       ' 系統 Timer 計時
       Dim responseStream As IO.Stream
       Dim Reader As IO.BinaryReader
       Dim aBuffer() As Byte
-      Dim tempbs(5) As Byte
       Dim LongResult As Long
 
       Label1.Text = "=== CPU 資料處理中.... ==="
@@ -896,7 +893,6 @@ Public Class FormSPC30
       Dim i, j, PageNumber As Integer
       Dim SerialNumber, CheckSum, jk As Integer
       Dim tempbf As Byte           ' Check sum read form updater
-      Dim trash(0) As Byte
       Dim temps As String
       Dim MaxPageNumber As Integer
       Dim IndexAddress As Long
@@ -904,7 +900,6 @@ Public Class FormSPC30
       Dim responseStream As IO.Stream
       Dim Reader As IO.BinaryReader
       Dim aBuffer() As Byte
-      Dim tempbs(5) As Byte
       Dim LongResult As Long
 
       DoUpdateFlash = False
