@@ -708,7 +708,7 @@ Public Class FormSPC30
    End Function
    ' Update mega64 only
    Private Function DoUpdateMega64(ByVal strAddress As String) As Boolean
-      Dim i, SerialNumber, CheckSum As Integer
+      Dim i, Retry, CheckSum As Integer
       Dim tempb(0) As Byte
       Dim tempCPU As Byte
       Dim Result, PageNumber As Integer
@@ -773,7 +773,7 @@ Public Class FormSPC30
                Throw New Exception
             End If
 
-            For SerialNumber = 0 To 5
+            For Retry = 0 To 5
                CheckSum = 0
                For i = 0 To 255
                   tempb(0) = aBuffer(IndexAddress)
@@ -797,7 +797,7 @@ Public Class FormSPC30
                Loop While (_RS232.BytesToRead <> 1)
                tempCPU = _RS232.ReadByte()
                If (tempCPU = CheckSum) Then Exit For
-               If (SerialNumber >= 5) Then
+               If (Retry >= 5) Then
                   MessageBox.Show(Me, "請檢查接線後重試!", _
                          "<7E>RS232傳輸錯誤", MessageBoxButtons.OK, MessageBoxIcon.Error)
                   Throw New Exception
@@ -805,7 +805,7 @@ Public Class FormSPC30
                tempb(0) = &H4E
                _RS232.Write(tempb, 0, 1)
                IndexAddress -= 256
-            Next SerialNumber
+            Next Retry
             tempb(0) = &HB2                               ' Send rs232 to GPS unit
             _RS232.Write(tempb, 0, 1)
             ProgressBar1.Value += 1
@@ -891,7 +891,7 @@ Public Class FormSPC30
    Private Function DoUpdateFlash(ByVal bFlag1 As Boolean, ByVal strAddress As String) As Boolean
       Dim counter As Integer, tempb(0) As Byte
       Dim i, j, PageNumber As Integer
-      Dim SerialNumber, CheckSum, jk As Integer
+      Dim Retry, CheckSum, jk As Integer
       Dim tempbf As Byte           ' Check sum read form updater
       Dim temps As String
       Dim MaxPageNumber As Integer
@@ -974,7 +974,7 @@ Public Class FormSPC30
                          "<9B>RS232傳輸錯誤", MessageBoxButtons.OK, MessageBoxIcon.Error)
                   Throw New Exception
                End If
-               For SerialNumber = 0 To 5
+               For Retry = 0 To 5
                   CheckSum = 0
                   For jk = 0 To 255
                      tempb(0) = aBuffer(IndexAddress)
@@ -998,7 +998,7 @@ Public Class FormSPC30
                   Loop While (_RS232.BytesToRead <> 1)
                   tempbf = _RS232.ReadByte()
                   If (tempbf = CheckSum) Then Exit For
-                  If (SerialNumber >= 5) Then
+                  If (Retry >= 5) Then
                      MessageBox.Show(Me, "請檢查接線後重試!", _
                            "<9D>RS232傳輸錯誤", MessageBoxButtons.OK, MessageBoxIcon.Error)
                      Throw New Exception
@@ -1007,7 +1007,7 @@ Public Class FormSPC30
                   _RS232.Write(tempb, 0, 1)
                   IndexAddress -= 256
                   counter += 1
-               Next SerialNumber
+               Next Retry
                tempb(0) = &HB2
                _RS232.Write(tempb, 0, 1)
                Label1.Text = "B4=" & i & ", B=" & j & ", ic=" & IndexAddress & ", ET=" & counter
